@@ -72,7 +72,9 @@ Module send2xls
 
             SetClipboard(filename)
             blankSheet = ExcelApp.Workbooks.Add.ActiveSheet
-            blankSheet.Name = Path.GetFileName(filename)
+            ' Excel refuses a sheet name over 31 characters, with : \ / ? * [ or ], or with an
+            ' apostrophe at either end, so the name is cut and each such character becomes "_".
+            blankSheet.Name = Regex.Replace(Left(Path.GetFileName(filename), 31), "[:\\/?*\[\]]|^'|'$", "_")
             ' Every cell is text before the paste, so values such as leading-zero codes keep their
             ' exact form.
             blankSheet.Cells.NumberFormatLocal = constNumberFormatLocalString
@@ -86,7 +88,7 @@ Module send2xls
             ExcelApp.StatusBar = False
             ExcelApp.ScreenUpdating = True
 
-            Runtime.InteropServices.Marshal.ReleaseComObject(blankSheet)
+            If blankSheet IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(blankSheet)
             Runtime.InteropServices.Marshal.ReleaseComObject(ExcelApp)
             blankSheet = Nothing
             ExcelApp = Nothing
@@ -143,12 +145,15 @@ Module send2xls
                         hasElement = True
                     End If
                 Case &H22
-                    ' Each double quote flips the quoted state; a doubled quote inside a quoted
-                    ' cell flips out and back in, so the cell stays quoted.
+                    ' A double quote at the start of a cell opens a quoted run, and any inside one
+                    ' flips it; a doubled quote flips out and back in, so the cell stays quoted. A
+                    ' double quote in the middle of an unquoted cell, such as 5", is plain text.
                     If hasElement Or Not noQuoted Then
                         noQuoted = Not noQuoted
                         hasElement = noQuoted
                     End If
+                Case Else
+                    hasElement = False
             End Select
         Next
         ' Ties go to the first case, in the order comma, colon, semicolon, tab; for example comma
@@ -192,6 +197,8 @@ Module send2xls
                         noQuoted = Not noQuoted
                         hasElement = noQuoted
                     End If
+                Case Else
+                    hasElement = False
             End Select
         Next
     End Sub

@@ -86,6 +86,9 @@ Public Class Send2xlsTests
             "NumberFormatLocal A1:B2 = @",
             "StatusBar = False",
             "ScreenUpdating = True") & vbLf, Run(file))
+        ' A file name that Excel refuses as a sheet name is cut to 31 characters, with "_" for [ and ].
+        Assert.Contains("Name = _締め_2026年12月度売上明細_営業第一部_東京支店.cs" & vbLf & "NumberFormatLocal 1:1048576 = @" & vbLf & "Paste A1:A1",
+            Run(WriteInput("[締め]2026年12月度売上明細_営業第一部_東京支店.csv", "x")))
     End Sub
 
     <Fact>
@@ -97,6 +100,8 @@ Public Class Send2xlsTests
         Assert.Contains("1: [a] [b] [c]", Run(WriteInput("tie.csv", "a,b" & vbTab & "c")))
         ' Semicolons inside double quotes, doubled quote included, are not counted.
         Assert.Contains("1: [""x;"""";y""] [z]", Run(WriteInput("quoted.csv", """x;"""";y"",z")))
+        ' A double quote in the middle of a cell opens no quoted run, so the commas after it count.
+        Assert.Contains("1: [a;5""b] [c] [d]", Run(WriteInput("inch.csv", "a;5""b,c,d")))
     End Sub
 
     <Fact>

@@ -56,8 +56,16 @@ Public Class Worksheet
         Me.app = app
     End Sub
 
+    ''' <summary>
+    ''' Refuses, as Excel does, a name that is empty, over 31 characters, holds : \ / ? * [ or ], or
+    ''' starts or ends with an apostrophe.
+    ''' </summary>
     Public WriteOnly Property Name As String
         Set(ByVal value As String)
+            If value = "" OrElse value.Length > 31 OrElse value.IndexOfAny(":\/?*[]".ToCharArray()) >= 0 OrElse
+                    value.StartsWith("'") OrElse value.EndsWith("'") Then
+                Throw New ArgumentException("The sheet name is not allowed: " & value)
+            End If
             Console.WriteLine("Name = " & value)
         End Set
     End Property

@@ -120,31 +120,31 @@ Module send2xls
         For i As Integer = 0 To IIf(ba.Length < 1000, ba.Length - 1, 999)
             Select Case ba(i)
                 'セル判定用
-                Case &H2C
+                Case ConstByte.Comma
                     If noQuoted Then
                         comma += 1
                         hasElement = True
                     End If
-                Case &H3A
+                Case ConstByte.Colon
                     If noQuoted Then
                         colan += 1
                         hasElement = True
                     End If
-                Case &H3B
+                Case ConstByte.SemiColon
                     If noQuoted Then
                         semicolon += 1
                         hasElement = True
                     End If
-                Case &H9
+                Case ConstByte.Tab
                     If noQuoted Then
                         tab += 1
                         hasElement = True
                     End If
-                Case &HD, &HA
+                Case ConstByte.CR, ConstByte.LF
                     If noQuoted Then
                         hasElement = True
                     End If
-                Case &H22
+                Case ConstByte.DoubleQuotation
                     ' A double quote at the start of a cell opens a quoted run, and any inside one
                     ' flips it; a doubled quote flips out and back in, so the cell stays quoted. A
                     ' double quote in the middle of an unquoted cell, such as 5", is plain text.
@@ -160,15 +160,15 @@ Module send2xls
         ' 3 and tab 3 gives comma. With no delimiters every count is 0 and comma is returned.
         Select Case Max(comma, colan, semicolon, tab)
             Case comma
-                Return &H2C
+                Return ConstByte.Comma
             Case colan
-                Return &H3A
+                Return ConstByte.Colon
             Case semicolon
-                Return &H3B
+                Return ConstByte.SemiColon
             Case tab
-                Return &H9
+                Return ConstByte.Tab
             Case Else
-                Return &H2C
+                Return ConstByte.Comma
         End Select
     End Function
 
@@ -185,14 +185,14 @@ Module send2xls
                 'セル判定用
                 Case delimiter
                     If noQuoted Then
-                        ba(i) = &H9
+                        ba(i) = ConstByte.Tab
                         hasElement = True
                     End If
-                Case &HD, &HA
+                Case ConstByte.CR, ConstByte.LF
                     If noQuoted Then
                         hasElement = True
                     End If
-                Case &H22
+                Case ConstByte.DoubleQuotation
                     If hasElement Or Not noQuoted Then
                         noQuoted = Not noQuoted
                         hasElement = noQuoted
@@ -210,7 +210,7 @@ Module send2xls
     Private Sub RedimByteArray(ByRef ba() As Byte)
         For i As Integer = ba.Length - 1 To 0 Step -1
             Select Case ba(i)
-                Case &H9, &HA, &HD
+                Case ConstByte.Tab, ConstByte.LF, ConstByte.CR
                 Case Else
                     ReDim Preserve ba(i)
                     Exit For
@@ -235,7 +235,7 @@ Module send2xls
         delimiter = GetDelimiter(ba)
         Try
             ' Tab is already the separator Excel splits pasted text on.
-            If delimiter <> &H9 Then ReplaceDelimiter(ba, delimiter)
+            If delimiter <> ConstByte.Tab Then ReplaceDelimiter(ba, delimiter)
             RedimByteArray(ba)
         Finally
             ' False means the text is not kept on the clipboard after this process ends; the paste

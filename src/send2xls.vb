@@ -114,7 +114,7 @@ Module send2xls
         Dim noQuoted = True     '非引用符
         Dim semicolon As Integer
         Dim comma As Integer
-        Dim colan As Integer
+        Dim colon As Integer
         Dim tab As Integer
 
         For i As Integer = 0 To IIf(ba.Length < 1000, ba.Length - 1, 999)
@@ -127,7 +127,7 @@ Module send2xls
                     End If
                 Case ConstByte.Colon
                     If noQuoted Then
-                        colan += 1
+                        colon += 1
                         hasElement = True
                     End If
                 Case ConstByte.SemiColon
@@ -158,10 +158,10 @@ Module send2xls
         Next
         ' Ties go to the first case, in the order comma, colon, semicolon, tab; for example comma
         ' 3 and tab 3 gives comma. With no delimiters every count is 0 and comma is returned.
-        Select Case Max(comma, colan, semicolon, tab)
+        Select Case Max(comma, colon, semicolon, tab)
             Case comma
                 Return ConstByte.Comma
-            Case colan
+            Case colon
                 Return ConstByte.Colon
             Case semicolon
                 Return ConstByte.SemiColon
